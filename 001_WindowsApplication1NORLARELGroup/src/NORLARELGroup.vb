@@ -11,9 +11,9 @@ Public Class NORLARELGroup
     Implements IDGroup
 
     Public a() As ClassInterfaceAttribute
-    Public g As grp1
-    Public g2 As grp2
-    Public gm As grpmng
+    Public g As DrgGrouper
+    Public g2 As InaCbgResultProcessor
+    Public gm As DataGateway
     Public version As String = "4.1.2"
     Public Property MyProperty() As String Implements IDGroup.MyProperty
         Get
@@ -27,7 +27,7 @@ Public Class NORLARELGroup
     Private ReadOnly iv As Byte() = System.Text.Encoding.ASCII.GetBytes("IV-PLACE")
     Private des As New cTripleDES(key, iv)
     Public Function GetCBG(ByVal ptd As String, ByVal ad As String, ByVal dd As String, ByVal bd As String, ByVal bw As String, ByVal sex As String, ByVal dds As String, ByVal diagslist As String, ByVal procslist As String, ByVal adl As String, ByVal adl2 As String, ByVal sp As String, ByVal sr As String, ByVal si As String, ByVal sd As String) As String Implements IDGroup.GetCBG
-        gm = New grpmng
+        gm = New DataGateway
         If checklicense() = True Then
             Dim lo As String
             Dim ay As String
@@ -77,9 +77,9 @@ Public Class NORLARELGroup
                     vent = True
                 End If
                 ol = ""
-                g = New grp1
+                g = New DrgGrouper
                 vdr = g.GetDRG(diags, procs, draft, ho, vent, primarysurgery, newborn, gcs)
-                g2 = New grp2
+                g2 = New InaCbgResultProcessor
                 If procs.Count > 0 Then
                     ol = procs(0).Trim.ToString
                 Else
@@ -106,7 +106,7 @@ Public Class NORLARELGroup
     End Function
     Public Function GetSpecialGroups(ByVal CBG As String, ByVal los As Integer, ByVal adl As String, ByVal adl2 As String, ByVal pd1 As String) As String
         If Not CBG.StartsWith("X") Then
-            Dim ss As New grp3
+            Dim ss As New SpecialGroupRepository
             Return ss.specialgroup(CBG, los, adl, adl2, pd1)
         Else
             Return "None"
@@ -114,7 +114,7 @@ Public Class NORLARELGroup
     End Function
     Public Function GetSpecialGroups(ByVal SG As String) As String
         If Not SG.Equals("None") Then
-            Dim ss As New grp3
+            Dim ss As New SpecialGroupRepository
             Return ss.specialgroup(SG)
         Else
             Return "None"
@@ -123,7 +123,7 @@ Public Class NORLARELGroup
     Public Function GetSpecialGroups(ByVal SG As String, ByVal CBG As String, ByVal itemlist As List(Of String)) As String
 
         If (Not CBG.StartsWith("X")) AndAlso (Not SG.Equals("None")) Then
-            Dim ss As New grp3
+            Dim ss As New SpecialGroupRepository
             Return ss.specialgroup(SG, CBG, itemlist)
         Else
             Return "None"
@@ -132,7 +132,7 @@ Public Class NORLARELGroup
     Public Function GetSpecialGroups(ByVal SG As String, ByVal CBG As String, ByVal itemlist As List(Of String), ByVal itemlist2 As List(Of String)) As String
 
         If (Not CBG.StartsWith("X")) AndAlso (Not SG.Equals("None")) Then
-            Dim ss As New grp3
+            Dim ss As New SpecialGroupRepository
             Return ss.specialgroup(SG, CBG, itemlist, itemlist2)
         Else
             Return "None"

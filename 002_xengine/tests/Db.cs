@@ -1,0 +1,30 @@
+using System.Collections.Generic;
+using MySql.Data.MySqlClient;
+using xengine;
+
+namespace xengine.Tests
+{
+    static class Db
+    {
+        // Puts one row into a table, first deleting the rows whose first named column holds the same value.
+        public static void Put(string table, params object[] namesAndValues)
+        {
+            using (var con = new MySqlConnection(new myglobal().getCon()))
+            {
+                con.Open();
+                var cmd = con.CreateCommand();
+                var names = new List<string>();
+                var marks = new List<string>();
+                for (int i = 0; i < namesAndValues.Length; i += 2)
+                {
+                    names.Add((string)namesAndValues[i]);
+                    marks.Add("@p" + i);
+                    cmd.Parameters.AddWithValue("@p" + i, namesAndValues[i + 1]);
+                }
+                cmd.CommandText = "DELETE FROM " + table + " WHERE " + names[0] + " = @p0; INSERT INTO " + table
+                    + " (" + string.Join(",", names) + ") VALUES (" + string.Join(",", marks) + ")";
+                cmd.ExecuteNonQuery();
+            }
+        }
+    }
+}
