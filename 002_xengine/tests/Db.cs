@@ -1,6 +1,5 @@
 using System.Collections.Generic;
 using MySql.Data.MySqlClient;
-using xengine;
 
 namespace xengine.Tests
 {
