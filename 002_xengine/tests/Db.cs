@@ -1,6 +1,10 @@
 using System.Collections.Generic;
 using MySql.Data.MySqlClient;
 
+// Under Mono, tests that first reach MySql.Data from several threads at once have failed to load it
+// ("Method has zero rva"), so this assembly runs its tests one at a time.
+[assembly: Xunit.CollectionBehavior(DisableTestParallelization = true)]
+
 namespace xengine.Tests
 {
     static class Db
