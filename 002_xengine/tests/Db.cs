@@ -1,8 +1,8 @@
 using System.Collections.Generic;
 using MySql.Data.MySqlClient;
 
-// Under Mono, tests that first reach MySql.Data from several threads at once have failed to load it
-// ("Method has zero rva"), so this assembly runs its tests one at a time.
+// Run in parallel under Mono, these tests have now and then failed on their first MySql.Data call
+// ("Method has zero rva"), so this assembly runs them one at a time.
 [assembly: Xunit.CollectionBehavior(DisableTestParallelization = true)]
 
 namespace xengine.Tests
