@@ -33,6 +33,8 @@ Public Class NORLARELGroupTests
 
         Assert.Equal("SU-4-20-II;None", group.GetSpecialGroups("U-4-20-I", 50, "30", "50", "U200"))
         Assert.Equal("SU-4-20-II;CU-4-20-IV", group.GetSpecialGroups("U-4-20-I", 104, "30", "50", "U201"))
+        Db.Put("ina_sacgroups", "code", "S-4-20", "lists", "")
+        Assert.Equal("SS-4-20-II;CS-4-20-IV", group.GetSpecialGroups("S-4-20-I", 104, "30", "50", "U201"))
         Assert.Equal("None;None", group.GetSpecialGroups("U-4-20-I", 42, "30", "50", "U200"))
         Assert.Equal("None;None", group.GetSpecialGroups("U-4-20-I", 50, "30", "50", "U299"))
         Assert.Equal("None", group.GetSpecialGroups("X-0-13-X", 50, "30", "50", "U200"))

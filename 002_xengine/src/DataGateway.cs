@@ -29,9 +29,9 @@ namespace xengine
         /// </summary>
         public string validatedata2(string ptd, string ad, string dd, string los, string bd, string aaiy, string aaid, string bw, string sex, string dds, string pd1, System.Collections.Generic.List<string> diags, System.Collections.Generic.List<string> procs)
         {
-            // Only aaiy is tested for being numeric here. The result is used further down, after
-            // the blank check on the same field.
-            int nAAI = 0; bool lAAID = Int32.TryParse(aaiy, out nAAI); //check if numeric 2013-1023  
+            // aaiy must be a whole number and aaid a number. The result is used further down,
+            // after the blank check on the same fields.
+            int nAAI = 0; decimal nAAID = 0; bool lAAID = Int32.TryParse(aaiy, out nAAI) & decimal.TryParse(aaid, out nAAID); //check if numeric 2013-1023  
             if (diags.Count == 0) { return "X-0-11-X"; }
             // Keeps the lists for getDiags and getProcs. They are stored only once diags is known
             // to be non-empty.
@@ -89,13 +89,15 @@ namespace xengine
                 }
                 catch (MySql.Data.MySqlClient.MySqlException mSQLException)
                 {
-                    // Database and other errors are shown in a message box and are not rethrown to
-                    // the caller.
+                    // Database and other errors are shown in a message box, and the principal
+                    // diagnosis, not verified, is then reported as not found.
                     System.Windows.Forms.MessageBox.Show(mSQLException.Message, "SQL Error");
+                    return "X-0-11-X";
                 }
                 catch (Exception ex)
                 {
                     System.Windows.Forms.MessageBox.Show(ex.Message, "General Error");
+                    return "X-0-11-X";
                 }
                 finally
                 {
@@ -118,9 +120,9 @@ namespace xengine
             for (int i = 0; i < scannerDataGridView.Columns.Count; i++)
             {
                 if (i == scannerDataGridView.Columns.Count - 1)
-                    sb.Append("\"" + scannerDataGridView.Columns[i].HeaderText + "\"");
+                    sb.Append("\"" + scannerDataGridView.Columns[i].HeaderText.Replace("\"", "\"\"") + "\"");
                 else
-                    sb.Append("\"" + scannerDataGridView.Columns[i].HeaderText + "\"" + delimiter);
+                    sb.Append("\"" + scannerDataGridView.Columns[i].HeaderText.Replace("\"", "\"\"") + "\"" + delimiter);
             }
             sb.AppendLine();
 
@@ -132,9 +134,9 @@ namespace xengine
                 for (int j = 0; j < scannerDataGridView.Columns.Count; j++)
                 {
                     if (j == scannerDataGridView.Columns.Count - 1)
-                        sb.Append("\"" + rowData.Cells[j].Value + "\"");
+                        sb.Append("\"" + Convert.ToString(rowData.Cells[j].Value).Replace("\"", "\"\"") + "\"");
                     else
-                        sb.Append("\"" + rowData.Cells[j].Value + "\"" + delimiter);
+                        sb.Append("\"" + Convert.ToString(rowData.Cells[j].Value).Replace("\"", "\"\"") + "\"" + delimiter);
                 }
                 sb.AppendLine();
             }
@@ -156,9 +158,9 @@ namespace xengine
                 for (int j = 0; j < fields.Count; j++)
                 {
                     if (j == fields.Count - 1)
-                        sb.Append("\"" + fields[j] + "\"");
+                        sb.Append("\"" + (fields[j] ?? "").Replace("\"", "\"\"") + "\"");
                     else
-                        sb.Append("\"" + fields[j] + "\"" + delimiter);
+                        sb.Append("\"" + (fields[j] ?? "").Replace("\"", "\"\"") + "\"" + delimiter);
                 }
                 sb.AppendLine();
             }
@@ -261,11 +263,14 @@ namespace xengine
             }
             catch (MySql.Data.MySqlClient.MySqlException mSQLException)
             {
+                // Without its tariff no total is given: the error is shown, then passed on.
                 System.Windows.Forms.MessageBox.Show(mSQLException.Message, "SQL Error");
+                throw;
             }
             catch (Exception ex)
             {
                 System.Windows.Forms.MessageBox.Show(ex.Message, "General Error");
+                throw;
             }
             finally
             {
@@ -452,11 +457,14 @@ namespace xengine
             }
             catch (MySql.Data.MySqlClient.MySqlException mSQLException)
             {
+                // Without its tariff no total is given: the error is shown, then passed on.
                 System.Windows.Forms.MessageBox.Show(mSQLException.Message, "SQL Error");
+                throw;
             }
             catch (Exception ex)
             {
                 System.Windows.Forms.MessageBox.Show(ex.Message, "General Error");
+                throw;
             }
             finally
             {

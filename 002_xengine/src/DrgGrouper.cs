@@ -85,6 +85,7 @@ namespace xengine
                
                 // create command and reader and open connection
                 MySqlDataReader dbdatareader_1 = null;
+                dbConnection.Close();
                 dbConnection = null;
                 
                 try
@@ -262,7 +263,7 @@ namespace xengine
 
                         dbdatareader_3.Close();
                     }
-                    catch (Exception exc) { }
+                    catch (Exception exc) { return CloseError("Cannot order procedures: " + exc.Message, true, NO_DRG, ref message); }
                     finally { dbConnection.Close(); }
 
                     // key through codes
@@ -572,7 +573,7 @@ namespace xengine
             }
             catch (Exception exc) 
             {                
-                return "X-00-0-X";
+                return CloseError(exc.Message, true, NO_DRG, ref message);
             }
             finally { dbConnection.Close(); }
         }
@@ -612,8 +613,8 @@ namespace xengine
         /// <summary>
         /// Builds the SQL text by joining the arguments, so callers must escape any values placed
         /// in whe. This method replaces the shared dbConnection with a new one. The connection
-        /// stays open while the returned reader is in use, and it is closed later through
-        /// dbConnection.Close. If the query fails, the result is null.
+        /// stays open while the returned reader is in use, and closing the reader closes it. If
+        /// the query fails, the result is null.
         /// </summary>
         public MySqlDataReader SelectFromSheet(string sheet, string selection, string whe)
         {
@@ -627,7 +628,7 @@ namespace xengine
               dbConnection = new MySqlConnection(connection);
               dbConnection.Open();
               MySqlCommand dbcmd = new MySqlCommand(commandString, dbConnection);
-              dbdatareader = dbcmd.ExecuteReader();
+              dbdatareader = dbcmd.ExecuteReader(CommandBehavior.CloseConnection);
            }
            catch (Exception exc) { }
            
@@ -768,9 +769,8 @@ namespace xengine
                     String lCodes = dbdatareaderIS.GetString(0);
                     if (!lCodes.Trim().Equals(""))
                     {
-                        // Cells are joined without a separator. So a cell ending "A01" followed by
-                        // a cell starting "B02" turns into the single entry "A01B02".
-                        codes += lCodes; 
+                        // The cells of several rows are joined into one comma-separated list.
+                        codes += (codes.Length > 0 ? "," : "") + lCodes; 
                     }
                 }
                 dbdatareaderIS.Close();

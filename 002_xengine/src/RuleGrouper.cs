@@ -363,11 +363,9 @@ namespace xengine
 			string[] a = { "3610", "3611", "3612", "3613", "3614", "3615",
 						 "3616", "3617", "3618", "3619" };
 			string[] b = { "3596", "0066", "3602", "3605", "3721", "3722",
-						 "3723", "3728", "8852", "8853", "8853", "8855"
+						 "3723", "3728", "8852", "8853", "8854", "8855"
 						 , "8856", "8857", "8858" };
 
-			// Code 8853 appears twice in b. A duplicate only lengthens the scan and does not
-			// change the result.
 			return CountAtLeast(procs, a, 1) && CountAtLeast(procs, b, 1);
 		}
 
@@ -954,6 +952,8 @@ namespace xengine
 
 			catch (Exception)
 			{
+				// A lookup that cannot be made is no failed rule: the error goes to the caller.
+				throw;
 			}
 
 			finally

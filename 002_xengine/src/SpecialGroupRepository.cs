@@ -62,10 +62,9 @@ namespace xengine
             }
             if (flag)
             {
-                // A non-empty list that does not contain the principal diagnosis gives
-                // "None;None"; an empty list does not restrict it. Contains is a substring test,
-                // not an exact item match.
-                if ((str.Length > 0) && !str.Contains(pd1))
+                // A non-empty list that does not hold the principal diagnosis as one of its
+                // comma-separated items gives "None;None"; an empty list does not restrict it.
+                if ((str.Length > 0) && Array.IndexOf(str.Split(','), pd1) < 0)
                 {
                     result = str2 + ";" + str3;
                     return result;
@@ -86,8 +85,8 @@ namespace xengine
                     strArray[0] = "S" + strArray[0];
                     strArray[3] = this.ADLscore(adl);
                     str2 = strArray[0] + "-" + strArray[1] + "-" + strArray[2] + "-" + strArray[3];
-                    // Replace changes every "S", not only the prefix added above.
-                    strArray[0] = strArray[0].Replace("S", "C");
+                    // Only the "S" prefix added above becomes "C"; the group's own letter stays.
+                    strArray[0] = "C" + strArray[0].Substring(1);
                     strArray[3] = this.ADLscore(adl2);
                     str3 = strArray[0] + "-" + strArray[1] + "-" + strArray[2] + "-" + strArray[3];
                 }

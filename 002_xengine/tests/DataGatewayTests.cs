@@ -1,6 +1,7 @@
 using System.Collections.Generic;
 using System.IO;
 using System.Windows.Forms;
+using MySql.Data.MySqlClient;
 using Xunit;
 
 namespace xengine.Tests
@@ -21,6 +22,7 @@ namespace xengine.Tests
             Db.Put("alt_diagnoses", "Code", "T011", "Severity", 1, "Inpatient", "T-4-10");
             Assert.Equal("valid", Validate());
             Assert.Equal("X-0-11-X", Validate(diag: "T01.9"));
+            Db.WithConnection(Db.Unreachable, () => Assert.Equal("X-0-11-X", Validate()));
         }
 
         [Fact]
@@ -32,6 +34,7 @@ namespace xengine.Tests
             Assert.Equal("X-0-04-X", Validate(ptd: "2", los: "3"));
             Assert.Equal("X-0-06-X", Validate(aaiy: "0", aaid: "0"));
             Assert.Equal("X-0-06-X", Validate(aaiy: "x"));
+            Assert.Equal("X-0-06-X", Validate(aaid: "x"));
             Assert.Equal("X-0-07-X", Validate(aaiy: "0", aaid: "3", bw: "0"));
             Assert.Equal("X-0-08-X", Validate(sex: "3"));
             Assert.Equal("X-0-09-X", Validate(dds: "6"));
@@ -94,6 +97,8 @@ namespace xengine.Tests
             // 1,000,000 + 0.375 x 0.5 x (52 - 42) x 879,103 + 0.5 x 1,000,000
             Assert.Equal(3148318.125, double.Parse(full[1]));
             Assert.Equal("0", noClass[1]);
+            Db.WithConnection(Db.Unreachable, () => Assert.Throws<MySqlException>(() => new DataGateway().calculateTariff("1", "2", "3", "1",
+                "T-4-20-I", "SA", "None", "TSP1-a", "None", "None", "None", "30", "30", "52")));
         }
 
         [Fact]
@@ -105,6 +110,8 @@ namespace xengine.Tests
 
             Assert.Equal(2000000, double.Parse(parts[1]));
             Assert.Equal(4.5, double.Parse(parts[2]));
+            Db.WithConnection(Db.Unreachable, () => Assert.Throws<MySqlException>(() =>
+                new DataGateway().calculateTariff("T-4-21-I", "None", "None", "30", "30", "5")));
         }
 
         [Fact]

@@ -1,4 +1,7 @@
+using System;
 using System.Collections.Generic;
+using System.Linq;
+using System.Windows.Forms;
 using MySql.Data.MySqlClient;
 
 // Run in parallel under Mono, these tests have now and then failed on their first MySql.Data call
@@ -29,5 +32,24 @@ namespace xengine.Tests
                 cmd.ExecuteNonQuery();
             }
         }
+
+        // Runs the action with XENGINE_DB set to the given connection string, closing each message box it opens.
+        public static void WithConnection(string connection, Action action)
+        {
+            string setting = Environment.GetEnvironmentVariable("XENGINE_DB");
+            var timer = new Timer { Interval = 100 };
+            timer.Tick += (sender, e) => { foreach (Form box in Application.OpenForms.Cast<Form>().ToList()) box.Close(); };
+            Environment.SetEnvironmentVariable("XENGINE_DB", connection);
+            timer.Start();
+            try { action(); }
+            finally
+            {
+                timer.Dispose();
+                Environment.SetEnvironmentVariable("XENGINE_DB", setting);
+            }
+        }
+
+        // A connection string for a database that cannot be reached.
+        public const string Unreachable = "server=localhost;port=1;SslMode=None";
     }
 }

@@ -1,4 +1,5 @@
 using System.Collections.Generic;
+using MySql.Data.MySqlClient;
 using Xunit;
 
 namespace xengine.Tests
@@ -29,6 +30,12 @@ namespace xengine.Tests
             Db.Put("alt_exclusions", "Code", "T111", "Principal", "A01,T105-T115");
 
             Assert.Equal("T-4-11-1", Group(new[] { "T110", "T111" }, new string[0]));
+
+            // The principal stands in the second of two exclusion rows.
+            Db.Put("alt_exclusions", "Principal", "T119", "Code", "T112");
+            Db.Put("alt_exclusions", "Principal", "T110", "Code", "T112");
+            Db.Put("alt_diagnoses", "Code", "T112", "Severity", 3, "Inpatient", "T-4-90");
+            Assert.Equal("T-4-11-1", Group(new[] { "T110", "T112" }, new string[0]));
         }
 
         [Fact]
@@ -61,6 +68,25 @@ namespace xengine.Tests
 
             Assert.Equal("O-6-13-1", Group(new[] { "T140", "Z370" }, new string[0]));
             Assert.Equal("T-4-41-1", Group(new[] { "T141", "Z370" }, new string[0]));
+            Assert.Equal("I-1-05", new RuleGrouper(new List<string> { "T140" }, new List<string> { "3610", "8854" })
+                .PruneByRules("I-1-05,T-1-99"));
+            Db.WithConnection(Db.Unreachable, () => Assert.Throws<MySqlException>(() =>
+                new RuleGrouper(new List<string> { "T140", "Z370" }, new List<string>()).PruneByRules("O-6-13,T-4-40")));
+        }
+
+        [Fact]
+        public void GroupingClosesTheConnectionsItOpens()
+        {
+            Db.Put("alt_diagnoses", "Code", "T160", "Severity", 1, "Inpatient", "T-4-16");
+            Db.Put("alt_procedures", "Code", "T9960", "Class", "I", "Inpatient", "T-1-60");
+            Db.Put("alt_procedures", "Code", "T9961", "Class", "II", "Inpatient", "T-1-61");
+
+            // Two open connections at a time are all that grouping needs.
+            Db.WithConnection(new myglobal().getCon() + ";Max Pool Size=2;Connection Timeout=2", () =>
+            {
+                for (int i = 0; i < 3; i++)
+                    Assert.Equal("T-1-60-1", Group(new[] { "T160" }, new[] { "T9960", "T9961" }));
+            });
         }
 
         [Fact]
