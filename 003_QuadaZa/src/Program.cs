@@ -13,22 +13,22 @@ namespace QuadaZa
 			// Arguments are positional and passed to GetCBG in the same order; any count but
 			// fifteen is rejected.
 			if (args.Length == 15) {
-				String strCBG = args[0];
-				String strAbstract = args[1];
-				String strFieldValue = args[2];
-				String strCoGCode = args[3];
-				String strCoG2Code = args[4];
-				String strEventCode = args[5];
-				String strEvent2Code = args[6];
-				String strESV1Code = args[7];
-				String strESV2Code = args[8];
-				String strESV3Code = args[9];
-				String strESV4Code = args[10];
-				String strESV5Code = args[11];
-				String strCountry = args[12];				
-				String strGroup = args[13];
-				String strRCL3 = args[14];
-				sReturn = oGroup.GetCBG (strCBG, strAbstract, strFieldValue, strCoGCode, strCoG2Code, strEventCode, strEvent2Code, strESV1Code, strESV2Code, strESV3Code, strESV4Code, strESV5Code, strCountry, strGroup, strRCL3);
+				String strPatientType = args[0];
+				String strAdmissionDate = args[1];
+				String strDischargeDate = args[2];
+				String strBirthDate = args[3];
+				String strBirthWeight = args[4];
+				String strSex = args[5];
+				String strDischargeStatus = args[6];
+				String strDiagnoses = args[7];
+				String strProcedures = args[8];
+				String strAdl = args[9];
+				String strAdl2 = args[10];
+				String strSpecialProcedure = args[11];
+				String strSpecialProsthesis = args[12];				
+				String strSpecialInvestigation = args[13];
+				String strSpecialDrug = args[14];
+				sReturn = oGroup.GetCBG (strPatientType, strAdmissionDate, strDischargeDate, strBirthDate, strBirthWeight, strSex, strDischargeStatus, strDiagnoses, strProcedures, strAdl, strAdl2, strSpecialProcedure, strSpecialProsthesis, strSpecialInvestigation, strSpecialDrug);
 			} else {
 				sReturn = "Invalid Parameters";
 			}
