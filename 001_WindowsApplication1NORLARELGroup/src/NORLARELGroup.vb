@@ -29,67 +29,63 @@ Public Class NORLARELGroup
     Public Function GetCBG(ByVal ptd As String, ByVal ad As String, ByVal dd As String, ByVal bd As String, ByVal bw As String, ByVal sex As String, ByVal dds As String, ByVal diagslist As String, ByVal procslist As String, ByVal adl As String, ByVal adl2 As String, ByVal sp As String, ByVal sr As String, ByVal si As String, ByVal sd As String) As String Implements IDGroup.GetCBG
         gm = New DataGateway
         If checklicense() = True Then
-            Dim lo As String
-            Dim ay As String
-            Dim adays As String
+            Dim los As String
+            Dim ageInYears As String
+            Dim ageInDays As String
             Dim procs As List(Of String)
             Dim diags As List(Of String)
-            Dim vdr As String
+            Dim result As String
             procs = New List(Of String)
             diags = New List(Of String)
-            For Each itemlist2 As String In diagslist.Split(";")
-                diags.Add(itemlist2)
+            For Each diag As String In diagslist.Split(";")
+                diags.Add(diag)
             Next
-            For Each itemlist As String In procslist.Split(";")
-                procs.Add(itemlist)
+            For Each proc As String In procslist.Split(";")
+                procs.Add(proc)
             Next
-            lo = CStr(DateDiff(DateInterval.Day, CDate(ad), CDate(dd))) + 1
-            ay = DateDiff(DateInterval.Year, CDate(bd), CDate(ad))
-            adays = CStr(DateDiff(DateInterval.Day, CDate(bd), CDate(ad))) + 1
-            If Val(ay) > 0 Then
-                adays = 0
+            los = CStr(DateDiff(DateInterval.Day, CDate(ad), CDate(dd))) + 1
+            ageInYears = DateDiff(DateInterval.Year, CDate(bd), CDate(ad))
+            ageInDays = CStr(DateDiff(DateInterval.Day, CDate(bd), CDate(ad))) + 1
+            If Val(ageInYears) > 0 Then
+                ageInDays = 0
             End If
-            vdr = gm.validatedata2(ptd, ad, dd, lo, bd, ay, adays, bw, sex, dds, diags(0).ToString, diags, procs)
-            If vdr = "valid" Then
-                Dim draft As Boolean
-                Dim ho As Boolean
-                Dim vent As Boolean
-                Dim primarysurgery As Boolean
-                Dim newborn As Boolean
-                Dim gcs As String
-                Dim ol As String
-                draft = False
-                ho = False
-                vent = False
-                primarysurgery = False
-                newborn = False
-                gcs = ""
-                If System.Convert.ToDouble(adays) > 0 And System.Convert.ToDouble(adays) < 8 Then
-                    ho = True
+            result = gm.validatedata2(ptd, ad, dd, los, bd, ageInYears, ageInDays, bw, sex, dds, diags(0), diags, procs)
+            If result = "valid" Then
+                Dim isInpatient As Boolean
+                Dim isNewborn As Boolean
+                Dim isYoung As Boolean
+                Dim isOld As Boolean
+                Dim isMale As Boolean
+                Dim message As String
+                isInpatient = False
+                isNewborn = False
+                isYoung = False
+                isOld = False
+                isMale = False
+                message = ""
+                If System.Convert.ToDouble(ageInDays) > 0 And System.Convert.ToDouble(ageInDays) < 8 Then
+                    isNewborn = True
                 End If
                 If sex = "1" Then
-                    newborn = True
+                    isMale = True
                 End If
                 If ptd = "1" Then
-                    draft = True
+                    isInpatient = True
                 End If
-                If Val(ay) < 10 Then
-                    vent = True
+                If Val(ageInYears) < 10 Then
+                    isYoung = True
                 End If
-                ol = ""
                 g = New DrgGrouper
-                vdr = g.GetDRG(diags, procs, draft, ho, vent, primarysurgery, newborn, gcs)
+                result = g.GetDRG(diags, procs, isInpatient, isNewborn, isYoung, isOld, isMale, message)
                 g2 = New InaCbgResultProcessor
-                If procs.Count > 0 Then
-                    ol = procs(0).Trim.ToString
-                Else
+                If procs.Count = 0 Then
                     procs.Add("")
                 End If
-                vdr = g2.processresult2(vdr, sex, dds, bw, vent, procs, diags)
+                result = g2.processresult2(result, sex, dds, bw, isYoung, procs, diags)
             End If
             Dim specials As String
-            specials = GetSpecialGroups(vdr, CInt(lo), adl, adl2, diags(0).ToString.Trim)
-            Dim cbg As String = vdr.Substring(0, vdr.LastIndexOf("-"))
+            specials = GetSpecialGroups(result, CInt(los), adl, adl2, diags(0).Trim)
+            Dim cbg As String = result.Substring(0, result.LastIndexOf("-"))
             Dim spp As String
             Dim spr As String
             Dim spi As String
@@ -98,8 +94,8 @@ Public Class NORLARELGroup
             spr = GetSpecialGroups(sr, cbg, procs)
             spi = GetSpecialGroups(si, cbg, procs)
             spd = GetSpecialGroups(sd, cbg, diags)
-            vdr &= ";" & specials & ";" & spp & ";" & spr & ";" & spi & ";" & spd
-            Return vdr
+            result &= ";" & specials & ";" & spp & ";" & spr & ";" & spi & ";" & spd
+            Return result
         Else
             Return "License Expired. Please Contact Fabrikam."
         End If
