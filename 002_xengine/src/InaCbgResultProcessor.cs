@@ -56,29 +56,21 @@ namespace xengine
             return false;
         }
         /// <summary>
-        /// The result must have at least four dash-separated parts, or indexing strArray3[3]
-        /// throws. Example: "P-8-07-1" gives inacbg "P-8-07" and str "1".
+        /// The result must have at least four dash-separated parts, or indexing its fourth part
+        /// throws. Example: "P-8-07-1" gives inacbg "P-8-07" and severity "1".
         /// </summary>
         public string processresult2(string result, string sex, string dds, string weight, bool isYoung, List<string> procs, List<string> diags)
         {
-            char[] separator = "-".ToCharArray();
-            string[] strArray;
-            string str = "";
+            string[] codes;
+            string severity = "";
             string inacbg = "";
             // A result with no dash, or one starting with a dash, is returned unchanged before any
             // rule runs.
-            int index = result.IndexOf('-');
-            if (index > 0)
+            if (result.IndexOf('-') > 0)
             {
-                string[] strArray2 = new string[5];
-                string[] strArray3 = result.Split(separator);
-                strArray2[0] = strArray3[0];
-                strArray2[1] = "-";
-                strArray2[2] = strArray3[1];
-                strArray2[3] = "-";
-                strArray2[4] = strArray3[2];
-                inacbg = string.Concat(strArray2);
-                str = strArray3[3];
+                string[] parts = result.Split('-');
+                inacbg = parts[0] + "-" + parts[1] + "-" + parts[2];
+                severity = parts[3];
             }
             else
             {
@@ -87,14 +79,14 @@ namespace xengine
             string[] ambl = new string[] { "6370", "6371", "6372", "6373" };
             string[] primary = new string[] { "6631", "6632", "6639", "6663" };
             string[] trial = new string[] { "Z348", "Z358" };
-            List<string> g2_1 = new List<string> { 
+            List<string> femaleGroups = new List<string> { 
 "W-1-01", "W-1-10", "W-1-11", "W-1-12", "W-1-13", "W-1-20", "W-1-30", "W-4-10", "W-4-11", "W-4-12", "W-4-13", "W-4-14", "W-4-15", "W-4-16", "W-4-17", 
 "O-6-10", "O-6-11", "O-6-12", "O-6-13", "W-2-10", "W-2-11", "W-2-12", "W-2-13", "W-2-21", "W-2-22", "W-2-23", "W-2-31", "W-2-32", "W-2-33", "W-2-34", 
 "W-3-10", "W-3-11", "W-3-12", "O-7-10", "O-7-11", "O-7-12", "O-7-13", "Q-5-20", "Q-5-21", "Q-5-22", "Q-5-23", "Q-5-24"
              };
-            // Sex "1" with a group in g2_1, a trial diagnosis or any diagnosis starting with "O"
-            // is sent to "X-0-13", which later forces the "-X" suffix.
-            if ((g2_1.Contains(inacbg) || IsIn(trial, diags) || IsIn("O", diags)) && sex.Equals("1"))
+            // Sex "1" with a group in femaleGroups, a trial diagnosis or any diagnosis starting with
+            // "O" is sent to "X-0-13", which later forces the "-X" suffix.
+            if ((femaleGroups.Contains(inacbg) || IsIn(trial, diags) || IsIn("O", diags)) && sex.Equals("1"))
             {
                 inacbg = "X-0-13";
             }
@@ -105,8 +97,8 @@ namespace xengine
             {
                 inacbg = "P-8-07";
             }
-            // These rules run after the g2_1 check, so a code produced here is never tested
-            // against g2_1 again.
+            // These rules run after the femaleGroups check, so a code produced here is never
+            // tested against femaleGroups again.
             if (inacbg.Equals("32-4-11"))
             {
                 if (sex.Equals("1"))
@@ -149,13 +141,13 @@ namespace xengine
                     inacbg = "X-0-14";
                 }
             }
-            List<string> g2_2 = new List<string> { 
+            List<string> maleGroups = new List<string> { 
 "V-1-10", "V-1-11", "V-1-12", "V-1-13", "V-1-14", "V-1-15", "V-4-10", "V-4-11", "V-2-10", "V-2-11", "V-2-12", "V-2-13", "V-2-14", "V-2-15", "V-3-10", 
 "V-3-11", "V-3-12"
              };
             // This runs after the "32/33/34-4-11" rules, so a "V" code given to sex "1" there
-            // stays, while sex "2" on any g2_2 group goes to "X-0-14".
-            if (g2_2.Contains(inacbg) && sex.Equals("2"))
+            // stays, while sex "2" on any group in maleGroups goes to "X-0-14".
+            if (maleGroups.Contains(inacbg) && sex.Equals("2"))
             {
                 inacbg = "X-0-14";
             }
@@ -470,47 +462,47 @@ namespace xengine
             // The severity overrides run in order, so a later one wins: "O141" beats the O15x
             // codes, and a qualifying "R" principal diagnosis beats both. A severity of "0" is
             // never overridden.
-            strArray = new string[] { "O150", "O151", "O152", "O159" };
-            if (IsIn(strArray, diags) && (!str.Equals("0")))
+            codes = new string[] { "O150", "O151", "O152", "O159" };
+            if (IsIn(codes, diags) && (!severity.Equals("0")))
             {
-                str = "3";
+                severity = "3";
             }
-            strArray = new string[] { "O141" };
-            if (IsIn(strArray, diags) && (!str.Equals("0")))
+            codes = new string[] { "O141" };
+            if (IsIn(codes, diags) && (!severity.Equals("0")))
             {
-                str = "2";
+                severity = "2";
             }
-            strArray = new string[] { "R560", "R570", "R571", "R572", "R578" };
+            codes = new string[] { "R560", "R570", "R571", "R572", "R578" };
             // diags[0] is taken as the principal diagnosis; an empty list throws here. IsIn with a
             // string and array is an exact match, so the listed R codes are excluded only when
             // they match whole.
-            if ((diags[0].StartsWith("R") && (!IsIn(strArray, diags[0]) && (!str.Equals("0")))))
+            if ((diags[0].StartsWith("R") && (!IsIn(codes, diags[0]) && (!severity.Equals("0")))))
             {
-                str = "1";
+                severity = "1";
             }
             // Any "X" group gets "-X" whatever the severity. A severity outside 0-3 is appended
             // without a dash, e.g. "P-8-07" + "5" gives "P-8-075".
             if (inacbg.StartsWith("X"))
             {
-                str = "-X";
+                severity = "-X";
             }
-            else if (str.Equals("1"))
+            else if (severity.Equals("1"))
             {
-                str = "-I";
+                severity = "-I";
             }
-            else if (str.Equals("2"))
+            else if (severity.Equals("2"))
             {
-                str = "-II";
+                severity = "-II";
             }
-            else if (str.Equals("3"))
+            else if (severity.Equals("3"))
             {
-                str = "-III";
+                severity = "-III";
             }
-            else if (str.Equals("0"))
+            else if (severity.Equals("0"))
             {
-                str = "-0";
+                severity = "-0";
             }
-            return (inacbg + str);
+            return (inacbg + severity);
         }
     }
 }
