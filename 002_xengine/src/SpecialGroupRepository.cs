@@ -25,10 +25,10 @@ namespace xengine
         /// </summary>
         public string specialgroup(string result, int los, string adl, string adl2, string pd1)
         {
-            string str = "";
-            string str2 = "None";
-            string str3 = "None";
-            bool flag = false;
+            string lists = "";
+            string subacute = "None";
+            string chronic = "None";
+            bool found = false;
             try
             {
                 this.mMySqlConnection = new MySqlConnection(this.connection);
@@ -41,8 +41,8 @@ namespace xengine
                 this.reader = this.mMySqlCommand.ExecuteReader();
                 if (this.reader.Read())
                 {
-                    flag = true;
-                    str = this.reader.GetString("lists");
+                    found = true;
+                    lists = this.reader.GetString("lists");
                 }
                 this.reader.Close();
             }
@@ -50,9 +50,9 @@ namespace xengine
             {
                 MessageBox.Show(exception.Message, "SQL Error");
             }
-            catch (Exception exception2)
+            catch (Exception ex)
             {
-                MessageBox.Show(exception2.Message, "General Error");
+                MessageBox.Show(ex.Message, "General Error");
             }
             finally
             {
@@ -60,38 +60,36 @@ namespace xengine
                 // instance or null, and Close here can throw.
                 this.mMySqlConnection.Close();
             }
-            if (flag)
+            if (found)
             {
                 // A non-empty list that does not hold the principal diagnosis as one of its
                 // comma-separated items gives "None;None"; an empty list does not restrict it.
-                if ((str.Length > 0) && Array.IndexOf(str.Split(','), pd1) < 0)
+                if ((lists.Length > 0) && Array.IndexOf(lists.Split(','), pd1) < 0)
                 {
-                    result = str2 + ";" + str3;
+                    result = subacute + ";" + chronic;
                     return result;
                 }
-                char[] separator = "-".ToCharArray();
-                string[] strArray = result.Split(separator);
-                // 0x68 is 104. A stay of 43-103 days gives only a sub-acute code; 104 or more also
-                // gives a chronic one. Example: "A-4-10-I" with 50 days and ADL 30 gives
-                // "SA-4-10-II;None".
-                if ((los > 42) & (los < 0x68))
+                string[] parts = result.Split('-');
+                // A stay of 43-103 days gives only a sub-acute code; 104 or more also gives a
+                // chronic one. Example: "A-4-10-I" with 50 days and ADL 30 gives "SA-4-10-II;None".
+                if ((los > 42) & (los < 104))
                 {
-                    strArray[0] = "S" + strArray[0];
-                    strArray[3] = this.ADLscore(adl);
-                    str2 = strArray[0] + "-" + strArray[1] + "-" + strArray[2] + "-" + strArray[3];
+                    parts[0] = "S" + parts[0];
+                    parts[3] = this.ADLscore(adl);
+                    subacute = parts[0] + "-" + parts[1] + "-" + parts[2] + "-" + parts[3];
                 }
-                else if (los >= 0x68)
+                else if (los >= 104)
                 {
-                    strArray[0] = "S" + strArray[0];
-                    strArray[3] = this.ADLscore(adl);
-                    str2 = strArray[0] + "-" + strArray[1] + "-" + strArray[2] + "-" + strArray[3];
+                    parts[0] = "S" + parts[0];
+                    parts[3] = this.ADLscore(adl);
+                    subacute = parts[0] + "-" + parts[1] + "-" + parts[2] + "-" + parts[3];
                     // Only the "S" prefix added above becomes "C"; the group's own letter stays.
-                    strArray[0] = "C" + strArray[0].Substring(1);
-                    strArray[3] = this.ADLscore(adl2);
-                    str3 = strArray[0] + "-" + strArray[1] + "-" + strArray[2] + "-" + strArray[3];
+                    parts[0] = "C" + parts[0].Substring(1);
+                    parts[3] = this.ADLscore(adl2);
+                    chronic = parts[0] + "-" + parts[1] + "-" + parts[2] + "-" + parts[3];
                 }
             }
-            result = str2 + ";" + str3;
+            result = subacute + ";" + chronic;
             return result;
         }
 
@@ -101,20 +99,20 @@ namespace xengine
         /// </summary>
         public string ADLscore(string adl1)
         {
-            double num = double.Parse(adl1);
-            if ((num >= 12.0) & (num < 24.0))
+            double score = double.Parse(adl1);
+            if ((score >= 12.0) & (score < 24.0))
             {
                 return "I";
             }
-            if ((num >= 24.0) & (num < 36.0))
+            if ((score >= 24.0) & (score < 36.0))
             {
                 return "II";
             }
-            if ((num >= 36.0) & (num < 48.0))
+            if ((score >= 36.0) & (score < 48.0))
             {
                 return "III";
             }
-            if ((num >= 48.0) & (num < 61.0))
+            if ((score >= 48.0) & (score < 61.0))
             {
                 return "IV";
             }
@@ -128,12 +126,12 @@ namespace xengine
         /// </summary>
         public string specialgroup(string SG, string CBG, List<string> itemlist)
         {
-            string str = "None";
-            string str2 = "";
-            string result = "";
-            string str4 = "";
-            string str5 = "";
-            bool flag = false;
+            string group = "None";
+            string code = "";
+            string inacbg = "";
+            string ri = "";
+            string lists = "";
+            bool found = false;
             try
             {
                 this.mMySqlConnection = new MySqlConnection(this.connection);
@@ -144,11 +142,11 @@ namespace xengine
                 this.reader = this.mMySqlCommand.ExecuteReader();
                 if (this.reader.Read())
                 {
-                    flag = true;
-                    str5 = this.reader.GetString("lists");
-                    str2 = this.reader.GetString("code");
-                    result = this.reader.GetString("inacbg");
-                    str4 = this.reader.GetString("ri");
+                    found = true;
+                    lists = this.reader.GetString("lists");
+                    code = this.reader.GetString("code");
+                    inacbg = this.reader.GetString("inacbg");
+                    ri = this.reader.GetString("ri");
                 }
                 this.reader.Close();
             }
@@ -156,35 +154,32 @@ namespace xengine
             {
                 MessageBox.Show(exception.Message, "SQL Error");
             }
-            catch (Exception exception2)
+            catch (Exception ex)
             {
-                MessageBox.Show(exception2.Message, "General Error");
+                MessageBox.Show(ex.Message, "General Error");
             }
             finally
             {
                 this.mMySqlConnection.Close();
             }
-            string[] strArray = null;
-            char[] separator = "-".ToCharArray();
-            if (flag && result.Contains(CBG))
+            string[] items = null;
+            if (found && inacbg.Contains(CBG))
             {
                 // A list starting with a comma (IndexOf 0) is treated as a single item, not split.
-                if (str5.IndexOf(",") > 0)
+                if (lists.IndexOf(",") > 0)
                 {
-                    separator = ",".ToCharArray();
-                    strArray = str5.Split(separator);
+                    items = lists.Split(',');
                 }
-                else if (IsIn(str5, itemlist))
+                else if (IsIn(lists, itemlist))
                 {
-                    str = str2;
-                    return ((((str2.Substring(0, 2) + "-" + str2.Substring(2, 2)) + "-") + str4));
+                    return code.Substring(0, 2) + "-" + code.Substring(2, 2) + "-" + ri;
                 }
-                if (strArray != null && IsIn(strArray, itemlist))
+                if (items != null && IsIn(items, itemlist))
                 {
-                    str = str2.Substring(0, 2) + "-" + str2.Substring(2, 2) + "-" + str4;
+                    group = code.Substring(0, 2) + "-" + code.Substring(2, 2) + "-" + ri;
                 }
             }
-            return str;
+            return group;
         }
 
         /// <summary>
@@ -194,15 +189,15 @@ namespace xengine
         /// </summary>
         public string specialgroup(string SG, string CBG, List<string> itemlist, List<string> itemlist2)
         {
-            string str = "None";
+            string group = "None";
             string code = "None";
-            string str4 = "";
-            string str5 = "";
-            string str6 = "";
-            bool flag = false;
-            string[] strArray = null;
-            string[] strArray2 = null;
-            string[] strArray3 = null;
+            string inacbg = "";
+            string lists = "";
+            string ri = "";
+            bool found = false;
+            string[] parts = null;
+            string[] firstItems = null;
+            string[] secondItems = null;
             try
             {
                 this.mMySqlConnection = new MySqlConnection(this.connection);
@@ -216,11 +211,11 @@ namespace xengine
                 this.reader = this.mMySqlCommand.ExecuteReader();
                 if (this.reader.Read())
                 {
-                    flag = true;
-                    str5 = this.reader.GetString("lists");
+                    found = true;
+                    lists = this.reader.GetString("lists");
                     code = this.reader.GetString("code2");
-                    str4 = this.reader.GetString("inacbg");
-                    str6 = this.reader.GetString("ri");
+                    inacbg = this.reader.GetString("inacbg");
+                    ri = this.reader.GetString("ri");
                 }
                 this.reader.Close();
             }
@@ -228,42 +223,38 @@ namespace xengine
             {
                 MessageBox.Show(exception.Message, "SQL Error");
             }
-            catch (Exception exception2)
+            catch (Exception ex)
             {
-                MessageBox.Show(exception2.Message, "General Error");
+                MessageBox.Show(ex.Message, "General Error");
             }
             finally
             {
                 this.mMySqlConnection.Close();
             }
-            if (flag)
+            if (found)
             {
                 // A "#" at position 0 is not treated as a separator, and only the first two "#"
                 // parts are used.
-                if (str5.IndexOf("#") > 0)
+                if (lists.IndexOf("#") > 0)
                 {
-                    char[] separator = "#".ToCharArray();
-                    strArray = str5.Split(separator);
-                    separator = ",".ToCharArray();
-                    strArray2 = strArray[0].Split(separator);
-                    separator = ",".ToCharArray();
-                    strArray3 = strArray[1].Split(separator);
-                    if (IsIn(strArray2, itemlist) && IsIn(strArray3, itemlist2))
+                    parts = lists.Split('#');
+                    firstItems = parts[0].Split(',');
+                    secondItems = parts[1].Split(',');
+                    if (IsIn(firstItems, itemlist) && IsIn(secondItems, itemlist2))
                     {
-                        str = code;
+                        group = code;
                     }
                 }
                 else
                 {
-                    char[] separator = ",".ToCharArray();
-                    strArray = str5.Split(separator);
-                    if (IsIn(strArray, itemlist2))
+                    parts = lists.Split(',');
+                    if (IsIn(parts, itemlist2))
                     {
-                        str = code;
+                        group = code;
                     }
                 }
             }
-            return str;
+            return group;
         }
 
         /// <summary>
@@ -271,9 +262,9 @@ namespace xengine
         /// </summary>
         public string specialgroup(string SG)
         {
-            string str = "None";
-            string str2 = "";
-            string str3 = "";
+            string group = "None";
+            string code = "";
+            string ri = "";
             try
             {
                 this.mMySqlConnection = new MySqlConnection(this.connection);
@@ -284,9 +275,9 @@ namespace xengine
                 this.reader = this.mMySqlCommand.ExecuteReader();
                 if (this.reader.Read())
                 {
-                    str2 = this.reader.GetString("code");
-                    str3 = this.reader.GetString("ri");
-                    str = str2.Substring(0, 2) + "-" + str2.Substring(2, 2) + "-" + str3;
+                    code = this.reader.GetString("code");
+                    ri = this.reader.GetString("ri");
+                    group = code.Substring(0, 2) + "-" + code.Substring(2, 2) + "-" + ri;
                 }
                 this.reader.Close();
             }
@@ -294,15 +285,15 @@ namespace xengine
             {
                 MessageBox.Show(exception.Message, "SQL Error");
             }
-            catch (Exception exception2)
+            catch (Exception ex)
             {
-                MessageBox.Show(exception2.Message, "General Error");
+                MessageBox.Show(ex.Message, "General Error");
             }
             finally
             {
                 this.mMySqlConnection.Close();
             }
-            return str;
+            return group;
         }
         private static bool IsIn(string s, List<string> itemlist)
         {
@@ -337,33 +328,33 @@ namespace xengine
         /// </summary>
         public string scDesc(string result)
         {
-            string str = "None";
-            string str2 = "None";
+            string disability = "None";
+            string prefix = "None";
             if (result.EndsWith("-I"))
             {
-                str = "Mild Disability";
+                disability = "Mild Disability";
             }
             else if (result.EndsWith("-II"))
             {
-                str = "Moderate Disability";
+                disability = "Moderate Disability";
             }
             else if (result.EndsWith("-III"))
             {
-                str = "Severe Disability";
+                disability = "Severe Disability";
             }
             else if (result.EndsWith("-IV"))
             {
-                str = "Extreme Disability";
+                disability = "Extreme Disability";
             }
             if (result.StartsWith("S"))
             {
-                str2 = "Sub Acute - ";
+                prefix = "Sub Acute - ";
             }
             else if (result.StartsWith("C"))
             {
-                str2 = "Chronic - ";
+                prefix = "Chronic - ";
             }
-            return (str2 + str);
+            return (prefix + disability);
         }
 
         /// <summary>
@@ -383,8 +374,8 @@ namespace xengine
                 this.reader = this.mMySqlCommand.ExecuteReader();
                 if (this.reader.Read())
                 {
-                    list.Add(this.reader.GetString("dental").ToString());
-                    list.Add(this.reader.GetString("Description2").ToString());
+                    list.Add(this.reader.GetString("dental"));
+                    list.Add(this.reader.GetString("Description2"));
                 }
                 else
                 {
@@ -397,9 +388,9 @@ namespace xengine
             {
                 MessageBox.Show(exception.Message, "SQL Error");
             }
-            catch (Exception exception2)
+            catch (Exception ex)
             {
-                MessageBox.Show(exception2.Message, "General Error");
+                MessageBox.Show(ex.Message, "General Error");
             }
             finally
             {
