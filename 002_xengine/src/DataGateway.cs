@@ -77,7 +77,7 @@ namespace xengine
                     mMySqlCommand = new MySql.Data.MySqlClient.MySqlCommand(strSQL, mMySqlConnection);
                     // The first list entry is taken as the principal diagnosis. Dots are removed
                     // before lookup, so "A01.0" is searched as "A010".
-                    mMySqlCommand.Parameters.AddWithValue("@code", diags1[0].Trim().ToString().Replace(".", ""));
+                    mMySqlCommand.Parameters.AddWithValue("@code", diags1[0].Trim().Replace(".", ""));
                     reader = mMySqlCommand.ExecuteReader();
                     if (!reader.Read())
                     {
@@ -523,13 +523,13 @@ namespace xengine
                     mMySqlConnection.Open();
                     strSQL = "Select code from alt_ichimap  WHERE ichi = @ichi ORDER BY ichi ASC";
                     mMySqlCommand = new MySql.Data.MySqlClient.MySqlCommand(strSQL, mMySqlConnection);
-                    mMySqlCommand.Parameters.AddWithValue("@ichi", procs[i].Trim().ToString());
+                    mMySqlCommand.Parameters.AddWithValue("@ichi", procs[i].Trim());
                     reader = mMySqlCommand.ExecuteReader();
                     if (reader.Read())
                     {
                         // Only the first matching row is used. Dots are removed from the mapped
                         // code.
-                        newProcs.Add(reader.GetString("code").ToString().Trim().Replace(".", ""));
+                        newProcs.Add(reader.GetString("code").Trim().Replace(".", ""));
                     }                    
                     reader.Close();
                 }

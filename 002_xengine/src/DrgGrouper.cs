@@ -77,7 +77,7 @@ namespace xengine
                 RuleGrouper rls = new RuleGrouper(diags, procs);
 
                 string DRGInSub = "";
-                int severity = 0;
+                int severity = severityNone;
                 
                 // find the diagnosis CMG and severity
                 commandString = "SELECT Severity," + pat + " FROM "
@@ -102,7 +102,7 @@ namespace xengine
                         // The severity read here is never used. An inpatient starts at 1, and the
                         // secondary diagnoses raise it afterwards. An outpatient always keeps 0.
                         if (isInpatient)
-                            severity = 1;
+                            severity = severityMinor;
                         DRGInSub = dbdatareader_1.GetString(1);
                     }
                 }
@@ -136,7 +136,7 @@ namespace xengine
                 // additional diagnoses
                 if (isInpatient)
                 {
-                    severity = 1;
+                    severity = severityMinor;
 
                     // for all diagnoses
                     for (int i = 1; i <= diags.Count - 1; i++)
@@ -924,9 +924,9 @@ namespace xengine
                     CMGCode = "0";
                     // A CMGCode of "0" is the marker GetDRG checks to report that a DRG string
                     // could not be parsed.
-                    DRGType = 0;
+                    DRGType = DRGTypeError;
                     DRGCode = 0;
-                    severity = 0;
+                    severity = severityNone;
                 }
             }
             
@@ -949,9 +949,9 @@ namespace xengine
                 {
                     //set diag to non-digit DRG
                     CMGCode = "0";
-                    DRGType = 0;
+                    DRGType = DRGTypeError;
                     DRGCode = 0;
-                    severity = 0;
+                    severity = severityNone;
                 }
             }
             /// <summary>
@@ -961,7 +961,7 @@ namespace xengine
             public override string ToString()
             {
                return 
-                  CMGCode.ToString() + 
+                  CMGCode + 
                   "-" + 
                   DRGType.ToString ("D1") + 
                   "-" + 
@@ -976,7 +976,7 @@ namespace xengine
             public string ToStringNoSev()
             {
                return 
-                  CMGCode.ToString() + 
+                  CMGCode + 
                   "-" + 
                   DRGType.ToString ("D1") + 
                   "-" + 
