@@ -111,29 +111,29 @@ namespace xengine
         /// Writes the grid as CSV with every header and cell wrapped in double quotes. The file is
         /// overwritten if it exists.
         /// </summary>
-        public void ExportGridToCsv(string filePath, System.Windows.Forms.DataGridView scannerDataGridView)
+        public void ExportGridToCsv(string filePath, System.Windows.Forms.DataGridView dataGridView)
         {
             string delimiter = ",";
             System.Text.StringBuilder sb = new System.Text.StringBuilder();
 
             //Build the header (with double-quotes to be safe)
-            for (int i = 0; i < scannerDataGridView.Columns.Count; i++)
+            for (int i = 0; i < dataGridView.Columns.Count; i++)
             {
-                if (i == scannerDataGridView.Columns.Count - 1)
-                    sb.Append("\"" + scannerDataGridView.Columns[i].HeaderText.Replace("\"", "\"\"") + "\"");
+                if (i == dataGridView.Columns.Count - 1)
+                    sb.Append("\"" + dataGridView.Columns[i].HeaderText.Replace("\"", "\"\"") + "\"");
                 else
-                    sb.Append("\"" + scannerDataGridView.Columns[i].HeaderText.Replace("\"", "\"\"") + "\"" + delimiter);
+                    sb.Append("\"" + dataGridView.Columns[i].HeaderText.Replace("\"", "\"\"") + "\"" + delimiter);
             }
             sb.AppendLine();
 
             //Build the data rows.  Add double quotes in case there are commas inside
-            for (int i = 0; i < scannerDataGridView.Rows.Count - 1; i++)
+            for (int i = 0; i < dataGridView.Rows.Count - 1; i++)
             {
-                System.Windows.Forms.DataGridViewRow rowData = scannerDataGridView.Rows[i];
+                System.Windows.Forms.DataGridViewRow rowData = dataGridView.Rows[i];
 
-                for (int j = 0; j < scannerDataGridView.Columns.Count; j++)
+                for (int j = 0; j < dataGridView.Columns.Count; j++)
                 {
-                    if (j == scannerDataGridView.Columns.Count - 1)
+                    if (j == dataGridView.Columns.Count - 1)
                         sb.Append("\"" + Convert.ToString(rowData.Cells[j].Value).Replace("\"", "\"\"") + "\"");
                     else
                         sb.Append("\"" + Convert.ToString(rowData.Cells[j].Value).Replace("\"", "\"\"") + "\"" + delimiter);
@@ -182,12 +182,12 @@ namespace xengine
 
                 string[] headers = csv.GetFieldHeaders();
 
-                System.Collections.Generic.List<string> row1 = new System.Collections.Generic.List<string>();
+                System.Collections.Generic.List<string> headerRow = new System.Collections.Generic.List<string>();
                 for (int i = 0; i < fieldCount; i++)
                 {
-                    row1.Add(headers[i].ToString());
+                    headerRow.Add(headers[i].ToString());
                 }
-                records.Add(row1);
+                records.Add(headerRow);
                 while (csv.ReadNextRecord())
                 {
                     System.Collections.Generic.List<string> fields = new System.Collections.Generic.List<string>();
